@@ -1,0 +1,6 @@
+''' <summary>
+''' This class declares no members, so it holds no parameters of its own.
+''' </summary>
+Public Class SysPara
+
+End Class
