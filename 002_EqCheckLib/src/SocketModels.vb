@@ -244,7 +244,7 @@ Public Class UdpServer
         Dim wPoly2 As Byte = &HA0
         Dim shift_out As Byte
         Dim c As Integer = d.Count
-        For i As Integer = 0 To c - 4
+        For i As Integer = 0 To c - 3
             wCrc = wCrc Xor d(i)
             For y As Integer = 0 To 8 - 1
                 shift_out = wCrc2
