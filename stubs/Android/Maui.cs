@@ -1,0 +1,81 @@
+// Stand-in for MAUI's Android-only layer (Microsoft.Maui.MauiApplication and
+// MauiAppCompatActivity), which brings the app up as a phone would: the application installs the
+// device stand-ins and builds the MauiApp; the activity creates the app's window, gives it a window
+// handler with no platform view behind it, and creates each Shell page as it is shown, as the
+// platform's renderer does.
+using Android.OS;
+using Android.Views;
+using Microsoft.Maui.Controls;
+using Microsoft.Maui.Handlers;
+using Microsoft.Maui.Hosting;
+
+namespace Microsoft.Maui
+{
+    public abstract class MauiApplication : Android.App.Application
+    {
+        protected MauiApplication(IntPtr handle, Android.Runtime.JniHandleOwnership ownership) : base(handle, ownership) { }
+
+        public static MauiApplication Current { get; private set; } = null!;
+
+        public IServiceProvider Services { get; private set; } = null!;
+
+        public IApplication Application { get; private set; } = null!;
+
+        protected abstract MauiApp CreateMauiApp();
+
+        sealed class HostApplicationHandler : ApplicationHandler
+        {
+            protected override object CreatePlatformElement() => new();
+        }
+
+        public override void OnCreate()
+        {
+            HostDevice.Install();
+            Current = this;
+            var mauiApp = CreateMauiApp();
+            Services = mauiApp.Services;
+            Application = Services.GetRequiredService<IApplication>();
+            var handler = new HostApplicationHandler();
+            handler.SetMauiContext(new MauiContext(Services));
+            Application.Handler = handler;
+            base.OnCreate();
+        }
+    }
+
+    public class MauiAppCompatActivity : Android.App.Activity
+    {
+        sealed class HostWindowHandler : WindowHandler
+        {
+            protected override object CreatePlatformElement() => new();
+        }
+
+        protected override void OnCreate(Bundle? savedInstanceState)
+        {
+            base.OnCreate(savedInstanceState);
+            var context = new MauiContext(MauiApplication.Current.Services);
+            var window = (Microsoft.Maui.Controls.Window)MauiApplication.Current.Application.CreateWindow(new ActivationState(context));
+            var handler = new HostWindowHandler();
+            handler.SetMauiContext(context);
+            window.Handler = handler;
+            window.ChildAdded += (_, e) => Show(e.Element as Page);
+            Show(window.Page);
+        }
+
+        /// <summary>A Shell's current page is made when it is shown, and again after each navigation.</summary>
+        static void Show(Page? page)
+        {
+            if (page is not Shell shell)
+                return;
+            shell.Navigated += (_, _) => CreateCurrentContent(shell);
+            CreateCurrentContent(shell);
+        }
+
+        static void CreateCurrentContent(Shell shell)
+        {
+            if (shell.CurrentItem?.CurrentItem?.CurrentItem is IShellContentController content)
+                content.GetOrCreateContent();
+        }
+
+        public override bool OnKeyDown(Keycode keyCode, KeyEvent e) => false;
+    }
+}
