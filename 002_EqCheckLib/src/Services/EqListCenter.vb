@@ -52,7 +52,7 @@ Public Class EqListCenter
 
     Public Async Function UpdateItemAsync(item As BLL.EqList) As Task(Of Boolean)
 
-        Dim uri = New Uri(RestUrl & "/UpdateDate/")
+        Dim uri = New Uri(String.Format(RestUrl, "update", "-"))
         Dim json = JsonConvert.SerializeObject(item)
         Dim content = New StringContent(json)
         content.Headers.ContentType = New MediaTypeHeaderValue("application/json")
@@ -67,7 +67,7 @@ Public Class EqListCenter
     End Function
 
     Public Async Function DeleteItemAsync(id As String) As Task(Of Boolean)
-        Dim uri = New Uri(String.Format(RestUrl & "/Delete/?id=" & id, String.Empty))
+        Dim uri = New Uri(String.Format(RestUrl, "delete", id))
         Dim response = Await client.DeleteAsync(uri)
         If response.IsSuccessStatusCode Then
             Dim strCode = Await response.Content.ReadAsStringAsync()
