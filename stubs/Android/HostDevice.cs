@@ -1,7 +1,8 @@
 // Stand-ins for the device services that Microsoft.Maui.Essentials lacks on plain net10.0 and that
 // Android gives a phone: the UI thread's dispatcher, the preferences store (a JSON file in the
 // folder that ANDROID_HOST_DATA_DIR names, so that a second start sees what the first saved),
-// the device's description and its network connection. MauiApplication installs them.
+// the device's description, its network connection and the named font sizes that Android's MAUI
+// layer registers. MauiApplication installs them.
 using System.Net.NetworkInformation;
 using System.Reflection;
 using System.Text.Json;
@@ -141,6 +142,23 @@ namespace Microsoft.Maui
         public event EventHandler<ConnectivityChangedEventArgs>? ConnectivityChanged { add { } remove { } }
     }
 
+#pragma warning disable CS0612 // the interface is obsolete, and XAML's named font sizes still ask for it
+    /// <summary>Android's named text sizes, in sp.</summary>
+    sealed class HostFontNamedSizeService : Microsoft.Maui.Controls.Internals.IFontNamedSizeService
+    {
+        public double GetNamedSize(Microsoft.Maui.Controls.NamedSize size, Type targetElementType, bool useOldSizes) => size switch
+        {
+            Microsoft.Maui.Controls.NamedSize.Micro => 10,
+            Microsoft.Maui.Controls.NamedSize.Medium => 17,
+            Microsoft.Maui.Controls.NamedSize.Large => 22,
+            Microsoft.Maui.Controls.NamedSize.Body or Microsoft.Maui.Controls.NamedSize.Subtitle => 16,
+            Microsoft.Maui.Controls.NamedSize.Caption => 12,
+            Microsoft.Maui.Controls.NamedSize.Title => 24,
+            Microsoft.Maui.Controls.NamedSize.Header => 96,
+            _ => 14,
+        };
+    }
+
     static class HostDevice
     {
         /// <summary>Hands the stand-ins to the Essentials classes through their internal setters.</summary>
@@ -150,9 +168,11 @@ namespace Microsoft.Maui
             SetInternal(typeof(Preferences), "SetDefault", new HostPreferences());
             SetInternal(typeof(DeviceInfo), "SetCurrent", new HostDeviceInfo());
             SetInternal(typeof(Connectivity), "SetCurrent", new HostConnectivity());
+            Microsoft.Maui.Controls.DependencyService.RegisterSingleton<Microsoft.Maui.Controls.Internals.IFontNamedSizeService>(new HostFontNamedSizeService());
         }
 
         static void SetInternal(Type type, string setter, object implementation) =>
             type.GetMethod(setter, BindingFlags.Static | BindingFlags.NonPublic)!.Invoke(null, new[] { implementation });
     }
+#pragma warning restore CS0612
 }

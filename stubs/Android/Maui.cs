@@ -61,12 +61,16 @@ namespace Microsoft.Maui
             Show(window.Page);
         }
 
-        /// <summary>A Shell's current page is made when it is shown, and again after each navigation.</summary>
+        /// <summary>A Shell's current page is made when it is shown, and whenever it navigates to another item.</summary>
         static void Show(Page? page)
         {
             if (page is not Shell shell)
                 return;
-            shell.Navigated += (_, _) => CreateCurrentContent(shell);
+            shell.PropertyChanged += (_, e) =>
+            {
+                if (e.PropertyName == nameof(Shell.CurrentItem))
+                    CreateCurrentContent(shell);
+            };
             CreateCurrentContent(shell);
         }
 
