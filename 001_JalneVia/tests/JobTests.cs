@@ -14,13 +14,16 @@ namespace JalneVia.Tests;
 /// <summary>One test a job (PROJECT.md), through the app as the host brings it up.</summary>
 public class JobTests
 {
+    // Which one depends on this machine's network (WiFi while an interface other than loopback is up).
+    static readonly string[] NetworkToasts = { "Toast: 当前网络为Wifi连接", "Toast: 当前网络为移动数据", "Toast: 网络未连接，请检查网络！" };
+
     [Fact]
     public async Task Job01_StartShowsSplashThenLoginWithNetworkToastAndBadge()
     {
         await using var app = await AppHarness.StartAsync();
 
         Assert.IsType<SplashPage>(app.Shown[0]);
-        Assert.True(Printed("Toast: 当前网络为Wifi连接"));
+        Assert.Single(Lines, NetworkToasts.Contains);
         Assert.Contains(Lines, l => l.StartsWith("Notification") && l.EndsWith("badge 5"));
         Assert.IsType<JalneVia.Services.EqCheckService>(UserLoginInfo.eqCheckService);
         await WaitForPage<LoginPage>();
@@ -205,7 +208,7 @@ public class JobTests
 
         Assert.NotSame(first, Activity);
         Assert.Equal(ActivityFlags.NewTask, Activity.Intent!.Flags);
-        Assert.Equal(2, Lines.Count(l => l == "Toast: 当前网络为Wifi连接"));
+        Assert.Equal(2, Lines.Count(NetworkToasts.Contains));
     }
 
     static async Task<ItemDetailPage> OpenDetail(AppHarness app, string eqId)
