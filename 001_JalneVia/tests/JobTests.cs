@@ -66,11 +66,8 @@ public class JobTests
     public async Task Job04_TheEquipmentListLoadsTheTypeOfItsTab()
     {
         await using var app = await AppHarness.StartAsync();
-        await app.LogIn("zhangsan", "zs123456");
-        var page = await WaitForPage<ItemsPage>();
-        var model = (EqDataViewModel)page.BindingContext;
+        var (page, model) = await OpenList(app);
 
-        await WaitFor(() => model.Items.Count == 2, "the list");
         Assert.Equal("待点检", page.Title);
         Assert.Equal(new[] { "EQ-1001", "EQ-1002" }, model.Items.Select(i => i.EqID));
         Assert.False(Find<ContentView>(page, "overlay").IsVisible);
@@ -211,12 +208,19 @@ public class JobTests
         Assert.Equal(2, Lines.Count(NetworkToasts.Contains));
     }
 
-    static async Task<ItemDetailPage> OpenDetail(AppHarness app, string eqId)
+    /// <summary>Logs in and waits for the equipment list's two seeded items.</summary>
+    internal static async Task<(ItemsPage, EqDataViewModel)> OpenList(AppHarness app)
     {
         await app.LogIn("zhangsan", "zs123456");
         var items = await WaitForPage<ItemsPage>();
         var model = (EqDataViewModel)items.BindingContext;
-        await WaitFor(() => model.Items.Count > 0, "the list");
+        await WaitFor(() => model.Items.Count == 2, "the list");
+        return (items, model);
+    }
+
+    static async Task<ItemDetailPage> OpenDetail(AppHarness app, string eqId)
+    {
+        var (items, model) = await OpenList(app);
         Find<ListView>(items, "ItemsListView").SelectedItem = model.Items.Single(i => i.EqID == eqId);
         return await WaitForPage<ItemDetailPage>();
     }

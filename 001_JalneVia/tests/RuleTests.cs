@@ -31,10 +31,7 @@ public class RuleTests
     public async Task AnEmptyListShowsTheEmptyOverlayAndTappingItsImageReloads()
     {
         await using var app = await AppHarness.StartAsync();
-        await app.LogIn("zhangsan", "zs123456");
-        var page = await WaitForPage<ItemsPage>();
-        var model = (EqDataViewModel)page.BindingContext;
-        await WaitFor(() => model.Items.Count == 2, "the list");
+        var (page, model) = await JobTests.OpenList(app);
         var store = new EqListCenter();
         Assert.True(await store.DeleteItemAsync("EQ-1001"));
         Assert.True(await store.DeleteItemAsync("EQ-1002"));
