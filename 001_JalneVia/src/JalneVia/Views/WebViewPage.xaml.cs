@@ -81,7 +81,7 @@ public partial class WebViewPage : ContentPage
         }
         else
         {
-            this.Navigation.PopModalAsync();
+            this.Navigation.PopAsync();
             return v;
         }
         
