@@ -143,29 +143,23 @@ public class JobTests
     public async Task Job08_TheWebPageShowsLoadingUntilNavigatedGoesBackAndForwardAndAsksForTheLocationOnce()
     {
         await using var app = await AppHarness.StartAsync();
-        var page = await OpenWebPage(app);
-        IWebViewController web = Find<WebView>(page, "webView1");
-        var overlay = Find<ContentView>(page, "overlay");
-        int back = 0, forward = 0;
-        web.GoBackRequested += (_, _) => back++;
-        web.GoForwardRequested += (_, _) => forward++;
+        var (page, view, web) = await OpenWebPage(app);
+        string first = $"http://{app.ServerAddress}/shop", link = $"http://{app.ServerAddress}/handler/requestHandler.ashx?ty=prov";
+        var loaded = new List<string>();
+        view.Navigated += (_, e) => loaded.Add(e.Url);
 
-        Assert.True(overlay.IsVisible);
-        web.SendNavigated(new WebNavigatedEventArgs(WebNavigationEvent.NewPage, null, "http://127.0.0.1/", WebNavigationResult.Success));
-        Assert.False(overlay.IsVisible);
-
-        web.CanGoBack = web.CanGoForward = true;
+        await web.Follow(link);
         Activate(page.ToolbarItems[0]);
+        await WaitFor(() => loaded.Count == 2 && view.CanGoForward, "going back");
         Activate(page.ToolbarItems[1]);
-        Assert.Equal((1, 1), (back, forward));
-        web.CanGoForward = false;
+        await WaitFor(() => loaded.Count == 3 && !view.CanGoForward, "going forward");
+        Assert.Equal(new[] { link, first, link }, loaded);
         Activate(page.ToolbarItems[1]);
         Assert.True(Printed("Toast: 没有缓存页面了."));
 
         Assert.False(UserLoginInfo.IsGetLocation);
         for (int i = 0; i < 2; i++)
-            web.SendNavigating(new WebNavigatingEventArgs(WebNavigationEvent.NewPage, null, "http://127.0.0.1/marketingList"));
-        Assert.True(overlay.IsVisible);
+            await web.Follow($"http://{app.ServerAddress}/marketingList");
         Assert.True(UserLoginInfo.IsGetLocation);
         // The lookup itself ends in its own catch here (no location platform): one toast of it.
         await WaitFor(() => Lines.Any(l => l.StartsWith("Toast: 发生错误")), "the location toast");
@@ -175,22 +169,20 @@ public class JobTests
     [Fact]
     public async Task Job09_BackKeyDefaultsOnLoginWarnsElsewhereAndGoesBackInAWebPage()
     {
-        await using var app = await AppHarness.StartAsync();
-        await WaitForPage<LoginPage>();
-        Assert.False(Back());
+        var login = await AppHarness.StartAsync();
+        Assert.True(Back());
+        Assert.True(Activity.IsFinishing);
         Assert.DoesNotContain("Toast: 再按一次退出点检系统", Lines);
 
-        var web = await OpenWebPage(app);
-        IWebViewController view = Find<WebView>(web, "webView1");
-        int back = 0;
-        view.GoBackRequested += (_, _) => back++;
-        view.CanGoBack = true;
+        await using var app = await AppHarness.StartAsync(login);
+        var (page, view, web) = await OpenWebPage(app);
+        await web.Follow($"http://{app.ServerAddress}/handler/requestHandler.ashx?ty=prov");
         Assert.True(Back());
-        Assert.Equal(1, back);
+        await WaitFor(() => view.CanGoForward, "going back");
         Assert.DoesNotContain("Toast: 再按一次退出点检系统", Lines);
 
-        view.CanGoBack = false;
         Assert.True(Back());
+        await WaitForPage<ItemsPage>();
         Assert.True(Printed("Toast: 再按一次退出点检系统"));
         // A second press within 2 s logs out and ends the process: not pressed here.
     }
@@ -234,12 +226,16 @@ public class JobTests
         return await WaitForPage<EqCheckPage>();
     }
 
-    static async Task<WebViewPage> OpenWebPage(AppHarness app)
+    /// <summary>Scans an address the server answers with 404 and waits for the web page to hide its loading overlay.</summary>
+    static async Task<(WebViewPage, WebView, Android.Webkit.WebView)> OpenWebPage(AppHarness app)
     {
         await app.LogIn("zhangsan", "zs123456");
         var items = await WaitForPage<ItemsPage>();
         await Scan(items, $"http://{app.ServerAddress}/shop");
-        return await WaitForPage<WebViewPage>();
+        var page = await WaitForPage<WebViewPage>();
+        await WaitFor(() => !Find<ContentView>(page, "overlay").IsVisible, "the page to load");
+        var view = Find<WebView>(page, "webView1");
+        return (page, view, Android.Webkit.WebView.Of(view)!);
     }
 
     /// <summary>Opens the scanner from the list's toolbar and shows its camera a QR code of text.</summary>

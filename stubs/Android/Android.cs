@@ -1,8 +1,8 @@
 // Stand-in for the Android host (Mono.Android): the Android types and members that MainActivity,
 // BootReceiver and MainApplication use. Attributes and enums hold their values (enum values are
 // Android's own constants); an Intent holds its class and flags; Context.StartActivity creates that
-// activity and calls its OnCreate; Process.KillProcess ends the process; StrictMode policies and
-// the status bar colour are kept and do nothing else.
+// activity and calls its OnCreate; Finish marks an activity finished; Process.KillProcess ends the
+// process; StrictMode policies and the status bar colour are kept and do nothing else.
 namespace Android.Runtime
 {
     public enum JniHandleOwnership { DoNotTransfer = 0, TransferLocalRef = 1, TransferGlobalRef = 2 }
@@ -209,6 +209,11 @@ namespace Android.App
         protected virtual void OnCreate(Bundle? savedInstanceState) { }
 
         public virtual bool OnKeyDown(Keycode keyCode, KeyEvent e) => false;
+
+        /// <summary>True once Finish has been called: the activity has left the screen.</summary>
+        public bool IsFinishing { get; private set; }
+
+        public void Finish() => IsFinishing = true;
 
         internal void PerformCreate() => OnCreate(null);
     }

@@ -1,8 +1,9 @@
 // Stand-in for MAUI's Android-only layer (Microsoft.Maui.MauiApplication and
 // MauiAppCompatActivity), which brings the app up as a phone would: the application installs the
 // device stand-ins and builds the MauiApp; the activity creates the app's window, gives it a window
-// handler with no platform view behind it, and creates each Shell page as it is shown, as the
-// platform's renderer does.
+// handler with no platform view behind it, creates each Shell page as it is shown, as the
+// platform's renderer does, and attaches the phone's web view to each WebView on the window. Back
+// goes to the window, and finishes the activity when nothing there handles it.
 using Android.OS;
 using Android.Views;
 using Microsoft.Maui.Controls;
@@ -44,6 +45,8 @@ namespace Microsoft.Maui
 
     public class MauiAppCompatActivity : Android.App.Activity
     {
+        IWindow? window;
+
         sealed class HostWindowHandler : WindowHandler
         {
             protected override object CreatePlatformElement() => new();
@@ -58,7 +61,13 @@ namespace Microsoft.Maui
             handler.SetMauiContext(context);
             window.Handler = handler;
             window.ChildAdded += (_, e) => Show(e.Element as Page);
+            window.DescendantAdded += (_, e) =>
+            {
+                if (e.Element is Microsoft.Maui.Controls.WebView web)
+                    new Android.Webkit.WebView(web);
+            };
             Show(window.Page);
+            this.window = window;
         }
 
         /// <summary>A Shell's current page is made when it is shown, and whenever it navigates to another item.</summary>
@@ -80,6 +89,14 @@ namespace Microsoft.Maui
                 content.GetOrCreateContent();
         }
 
-        public override bool OnKeyDown(Keycode keyCode, KeyEvent e) => false;
+        /// <summary>The phone's default: Back goes to the window (a Shell goes back a page if it can); unhandled, the activity finishes.</summary>
+        public override bool OnKeyDown(Keycode keyCode, KeyEvent e)
+        {
+            if (keyCode != Keycode.Back)
+                return false;
+            if (window?.BackButtonClicked() != true)
+                Finish();
+            return true;
+        }
     }
 }
