@@ -40,23 +40,23 @@ namespace Android.Webkit
         public static WebView? Of(Microsoft.Maui.Controls.WebView view) => attached.TryGetValue(view, out var web) ? web : null;
 
         /// <summary>Follows a link with this address in the shown page.</summary>
-        public Task Follow(string url) => Load(url, WebNavigationEvent.NewPage, 0);
+        public Task Follow(string url) => Load(url, WebNavigationEvent.NewPage);
 
         void LoadSource()
         {
             if (view.Source is UrlWebViewSource { Url: { } url })
-                _ = Load(url, WebNavigationEvent.NewPage, 0);
+                _ = Load(url, WebNavigationEvent.NewPage);
         }
 
         void Step(int by, WebNavigationEvent kind)
         {
             int to = current + by;
             if (to >= 0 && to < history.Count)
-                _ = Load(history[to], kind, by);
+                _ = Load(history[to], kind, to);
         }
 
-        /// <summary>Loads the address; a new page drops the pages ahead of the current one, a step moves along the history.</summary>
-        async Task Load(string url, WebNavigationEvent kind, int by)
+        /// <summary>Loads the address; a new page drops the pages ahead of the current one, a step (to) moves to that page of the history.</summary>
+        async Task Load(string url, WebNavigationEvent kind, int? to = null)
         {
             IWebView web = view;
             if (web.Navigating(kind, url))
@@ -72,14 +72,14 @@ namespace Android.Webkit
             {
                 result = WebNavigationResult.Failure;
             }
-            if (kind == WebNavigationEvent.NewPage)
+            if (to is int step)
+                current = step;
+            else
             {
                 history.RemoveRange(current + 1, history.Count - current - 1);
                 history.Add(url);
                 current = history.Count - 1;
             }
-            else
-                current += by;
             web.CanGoBack = current > 0;
             web.CanGoForward = current < history.Count - 1;
             Console.WriteLine($"Web: {url} {result}");

@@ -21,7 +21,7 @@ while ((line = Console.ReadLine()) != null)
 {
     var activity = Activity.Foreground!;
     var shown = Microsoft.Maui.Controls.Shell.Current?.CurrentPage?.GetVisualTreeDescendants().OfType<Microsoft.Maui.Controls.WebView>().FirstOrDefault();
-    if (Uri.IsWellFormedUriString(line, UriKind.Absolute) && shown != null && Android.Webkit.WebView.Of(shown) is { } web)
+    if (JalneVia.Helpers.ToolsClass.IsUrl(line) && shown != null && Android.Webkit.WebView.Of(shown) is { } web)
         await web.Follow(line);
     else
         activity.OnKeyDown(Keycode.Back, new KeyEvent(KeyEventActions.Down, Keycode.Back));
