@@ -86,6 +86,10 @@ public class JobTests
         var checks = (EqCheckViewModel)detail.BindingContext;
         await WaitFor(() => checks.Items.Count == 2, "the check items");
         Assert.Equal(new[] { "C-0001", "C-0002" }, checks.Items.Select(i => i.GuidID));
+
+        var byId = new ItemDetailPage("EQ-1002");
+        Assert.Equal("EQ-1002", Find<Label>(byId, "EqId").Text);
+        Assert.Equal("EQ-1002", byId.Title);
     }
 
     [Fact]
@@ -147,6 +151,9 @@ public class JobTests
         string first = $"http://{app.ServerAddress}/shop", link = $"http://{app.ServerAddress}/handler/requestHandler.ashx?ty=prov";
         var loaded = new List<string>();
         view.Navigated += (_, e) => loaded.Add(e.Url);
+        Assert.Same(web, Activity.GetCurrentWebView());
+        // The page's permission check ends in its own error here (no platform): it is what the toast says.
+        await WaitFor(() => Lines.Any(l => l.StartsWith("Toast: This functionality is not implemented")), "the permission toast");
 
         await web.Follow(link);
         Activate(page.ToolbarItems[0]);

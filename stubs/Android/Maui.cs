@@ -2,8 +2,9 @@
 // MauiAppCompatActivity), which brings the app up as a phone would: the application installs the
 // device stand-ins and builds the MauiApp; the activity creates the app's window, gives it a window
 // handler with no platform view behind it, creates each Shell page as it is shown, as the
-// platform's renderer does, and attaches the phone's web view to each WebView on the window. Back
-// goes to the window, and finishes the activity when nothing there handles it.
+// platform's renderer does, and gives each WebView on the window a handler whose platform view is
+// the phone's web view. Back goes to the window, and finishes the activity when nothing there
+// handles it.
 using Android.OS;
 using Android.Views;
 using Microsoft.Maui.Controls;
@@ -52,6 +53,11 @@ namespace Microsoft.Maui
             protected override object CreatePlatformElement() => new();
         }
 
+        sealed class HostWebViewHandler : WebViewHandler
+        {
+            protected override object CreatePlatformView() => new Android.Webkit.WebView((Microsoft.Maui.Controls.WebView)VirtualView);
+        }
+
         protected override void OnCreate(Bundle? savedInstanceState)
         {
             base.OnCreate(savedInstanceState);
@@ -64,7 +70,11 @@ namespace Microsoft.Maui
             window.DescendantAdded += (_, e) =>
             {
                 if (e.Element is Microsoft.Maui.Controls.WebView web)
-                    new Android.Webkit.WebView(web);
+                {
+                    var webHandler = new HostWebViewHandler();
+                    webHandler.SetMauiContext(context);
+                    web.Handler = webHandler;
+                }
             };
             Show(window.Page);
             this.window = window;

@@ -1,11 +1,11 @@
-// Stand-in for the phone's web view (Android.Webkit.WebView), which MauiAppCompatActivity attaches
-// to each MAUI WebView that comes onto its window. It loads the WebView's address when attached
-// and whenever its Source changes, an address the host follows as a tap on a link in the shown
-// page (Follow), and the previous / next address on the WebView's GoBack / GoForward: each time it
-// raises Navigating (a Cancel set there stops it), fetches the address with HttpClient and raises
-// Navigated with Success, or Failure for a failing status or no reply, writing one line
-// `Web: <address> <result>` to standard output (the screen here). It keeps the page history behind
-// CanGoBack / CanGoForward. It renders no HTML and runs no scripts.
+// Stand-in for the phone's web view (Android.Webkit.WebView), the platform view of the handler
+// that MauiAppCompatActivity gives each MAUI WebView that comes onto its window. It loads the
+// WebView's address when attached and whenever its Source changes, an address the host follows as
+// a tap on a link in the shown page (Follow), and the previous / next address on the WebView's
+// GoBack / GoForward: each time it raises Navigating (a Cancel set there stops it), fetches the
+// address with HttpClient and raises Navigated with Success, or Failure for a failing status or no
+// reply, writing one line `Web: <address> <result>` to standard output (the screen here). It keeps
+// the page history behind CanGoBack / CanGoForward. It renders no HTML and runs no scripts.
 using System.Runtime.CompilerServices;
 using Microsoft.Maui;
 using Microsoft.Maui.Controls;

@@ -105,7 +105,7 @@ namespace JalneVia
             return base.OnKeyDown(keycode, e);
         }
 
-        public Microsoft.Maui.Controls.WebView? GetCurrentWebView()
+        public Android.Webkit.WebView? GetCurrentWebView()
         {
             var page = Microsoft.Maui.Controls.Application.Current?.MainPage?.Navigation.NavigationStack.LastOrDefault();
             if (page != null)
@@ -113,7 +113,7 @@ namespace JalneVia
                 var webView = page.FindByName<Microsoft.Maui.Controls.WebView>("webView1");
                 if (webView != null)
                 {
-                    if (webView.Handler?.PlatformView is Microsoft.Maui.Controls.WebView nativeWebView)
+                    if (webView.Handler?.PlatformView is Android.Webkit.WebView nativeWebView)
                     {
                         return nativeWebView;
                     }

@@ -21,9 +21,9 @@ namespace JalneVia.Views
         public ItemDetailPage(string eqId)
         {
             InitializeComponent();
-            var eqData = new EqDataDetailViewModel(new EqCheckLib.BLL.EqData());
+            var eqData = new EqDataDetailViewModel(new EqCheckLib.BLL.EqData { EqID = eqId });
             BindingContext = eqCheckList = new EqCheckViewModel(eqId);
-            Title = eqData.Title;
+            Title = eqId;
             EqId.Text = eqData.Item.EqID;
             EqName.Text = eqData.Item.Name;
             EqLineId.Text = eqData.Item.LineID;

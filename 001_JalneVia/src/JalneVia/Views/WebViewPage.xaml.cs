@@ -31,7 +31,7 @@ public partial class WebViewPage : ContentPage
         InitializeComponent();
         Title = title;
         webView1.Source = new UrlWebViewSource { Url = url };
-        MsgToast.Short(CheckAndRequestLocationPermission().ToString());
+        CheckAndRequestLocationPermission().ContinueWith(t => Dispatcher.Dispatch(() => MsgToast.Short(t.IsFaulted ? t.Exception!.GetBaseException().Message : t.Result.ToString())));
     }
     protected override void OnAppearing()
     {
@@ -181,10 +181,10 @@ public partial class WebViewPage : ContentPage
     }
 
     /// <summary>
-    /// Each call attaches the handlers again. Pair every call with one StopTracking so the handlers
-    /// do not run twice.
+    /// Each call attaches the handlers again; a start that fails toasts why and detaches them. Pair
+    /// every started call with one StopTracking so the handlers do not run twice.
     /// </summary>
-    public void TrackLocation()
+    public async void TrackLocation()
     {
         try
         {
@@ -192,10 +192,13 @@ public partial class WebViewPage : ContentPage
             Geolocation.Default.LocationChanged += Geolocation_LocationChanged;
             Geolocation.Default.ListeningFailed += Geolocation_ListeningFailed;
 
-            Geolocation.Default.StartListeningForegroundAsync(request);
+            await Geolocation.Default.StartListeningForegroundAsync(request);
         }
-        catch (Exception)
+        catch (Exception ex)
         {
+            Geolocation.Default.LocationChanged -= Geolocation_LocationChanged;
+            Geolocation.Default.ListeningFailed -= Geolocation_ListeningFailed;
+            MsgToast.Short(ex.Message);
         }
     }
     /// <summary>
@@ -275,6 +278,7 @@ public partial class WebViewPage : ContentPage
             if (location == null)
             {
                 Address = "无法获取当前位置";
+                MsgToast.Short(Address);
                 return;
             }
 
