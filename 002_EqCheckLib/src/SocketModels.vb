@@ -50,8 +50,8 @@ Public Class RecvUdpSocket
             RaiseEvent OnRecvMsg(socket, e)
         End If
 
-        ' 继续接收...
-        StartRecv()
+        ' 继续接收，关闭套接字所中止的接收除外
+        If e.SocketError <> SocketError.OperationAborted Then StartRecv()
     End Sub
 
     Protected Overridable Sub Dispose(disposing As Boolean)
@@ -145,6 +145,9 @@ Public Class SendUdpSocket
         If Not disposedValue Then
             If disposing Then
                 ' 释放托管状态
+                While socketArgsPool.Count > 0
+                    socketArgsPool.Pop().Dispose()
+                End While
                 socketArgsPool = Nothing
                 socketArgs.Dispose()
                 socketArgs = Nothing

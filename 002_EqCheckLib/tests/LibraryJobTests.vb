@@ -13,15 +13,20 @@ Public Class LibraryJobTests
     Public Async Function Job11_RegionsGroupProvincesByIndexLetterAndNameAPostcode() As Task
         UserLoginInfo.IsLogin = True
         Dim model As New RegisterViewModel()
+        Assert.Equal("", model.getFullName("215031"))
 
-        model.LoadItemsCommand.Execute(Nothing)
-        Await WaitFor(Function() model.Items.Count = 3, "the provinces")
+        ' A second load, a refresh, shows the same groups once.
+        For i = 1 To 2
+            model.LoadItemsCommand.Execute(Nothing)
+            Await WaitFor(Function() model.Items.Count = 3 AndAlso Not model.IsBusy, "the provinces")
+        Next
 
         Assert.Equal({"G", "J"}, model.IndexList)
         Assert.Equal({"G", "J"}, model.ItemSource.Select(Function(g) g.GroupTitle))
         Assert.Equal({"广东省", "广西壮族自治区"}, model.ItemSource(0).Select(Function(p) p.Node))
         Assert.Equal(2, model.ItemSource(0)(0).Count)
         Assert.Equal("江苏省, 苏州市, 姑苏区", model.getFullName("215031"))
+        Assert.Equal("", model.getFullName("000000"))
     End Function
 
     <Fact>

@@ -8,8 +8,6 @@ Public Class UdpServerTests
     Public Async Function ReceivesADatagramAndSendsOneBack() As Task
         Dim port = FreeUdpPort()
         Dim received As New TaskCompletionSource(Of (Text As String, From As IPEndPoint))(TaskCreationOptions.RunContinuationsAsynchronously)
-        ' Not disposed: Dispose ends the pending receive, whose completion then restarts on the
-        ' closed socket and crashes the process (left as the library has it; no job disposes it).
         Dim server As New UdpServer(port, 4)
         AddHandler server.OnRecvMsg, Sub(sender, e)
                                          Dim data = e.Buffer.Take(e.BytesTransferred).ToArray()
@@ -27,6 +25,10 @@ Public Class UdpServerTests
             Dim reply = Await client.ReceiveAsync().WaitAsync(TimeSpan.FromSeconds(5))
             Assert.Equal("PONG", Text.Encoding.ASCII.GetString(reply.Buffer))
         End Using
+
+        ' Disposing ends the pending receive, which must not start another on the closed socket.
+        server.Dispose()
+        Await Task.Delay(500)
     End Function
 
     <Fact>

@@ -9,7 +9,7 @@ Module JsonToDictionary
                 AryData.Add(ToDictionary(AryMatch.ToString))
             Next
             ItemData = AryData
-            ReturnData.Add("List", ItemData.ToString)
+            ReturnData.Add("List", Newtonsoft.Json.JsonConvert.SerializeObject(ItemData))
         Else
             For Each ItemMatch As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(JsonData, """(.+?)"": {0,1}(\[[\s\S]+?\]|null|"".+?""|-{0,1}\d*)")
                 Try
@@ -24,7 +24,7 @@ Module JsonToDictionary
                     Else
                         ItemData = ItemMatch.Groups(2).ToString
                     End If
-                    ReturnData.Add(ItemMatch.Groups(1).ToString, ItemData.ToString) '加入新物件
+                    ReturnData(ItemMatch.Groups(1).ToString) = If(TypeOf ItemData Is String, ItemData, Newtonsoft.Json.JsonConvert.SerializeObject(ItemData)) '加入新物件
                 Catch Exc As Exception
 
                 End Try

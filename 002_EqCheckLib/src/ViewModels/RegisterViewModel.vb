@@ -19,7 +19,7 @@ Public Class RegisterViewModel
 
     ''' <summary>
     ''' Searches only Items, so a postcode is found only after a load has filled it; the result
-    ''' joins province, city and area names as "A, B, C".
+    ''' joins province, city and area names as "A, B, C", or is empty for a postcode not found.
     ''' </summary>
     Public Function getFullName(Postcode As String) As String
         Dim res = From prov In Items
@@ -29,6 +29,7 @@ Public Class RegisterViewModel
                   Select prov, city, area
 
         Dim aa = res.FirstOrDefault()
+        If aa Is Nothing Then Return String.Empty
 
         Dim fname = $"{aa.prov.Node}, {aa.city.Node}, {aa.area.Node}"
         Return fname
@@ -52,6 +53,8 @@ Public Class RegisterViewModel
         IsBusy = True
         Try
             Items.Clear()
+            IndexList.Clear()
+            ItemSource.Clear()
 
             Dim data = Await UserLoginInfo.eqCheckService.getProvList()
             ' A null or empty list is thrown so the Catch path shows it as a toast and sets
