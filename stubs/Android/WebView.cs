@@ -6,7 +6,6 @@
 // address with HttpClient and raises Navigated with Success, or Failure for a failing status or no
 // reply, writing one line `Web: <address> <result>` to standard output (the screen here). It keeps
 // the page history behind CanGoBack / CanGoForward. It renders no HTML and runs no scripts.
-using System.Runtime.CompilerServices;
 using Microsoft.Maui;
 using Microsoft.Maui.Controls;
 
@@ -15,7 +14,6 @@ namespace Android.Webkit
     public class WebView
     {
         static readonly HttpClient http = new();
-        static readonly ConditionalWeakTable<Microsoft.Maui.Controls.WebView, WebView> attached = new();
 
         readonly Microsoft.Maui.Controls.WebView view;
         readonly List<string> history = new();
@@ -24,7 +22,6 @@ namespace Android.Webkit
         public WebView(Microsoft.Maui.Controls.WebView view)
         {
             this.view = view;
-            attached.AddOrUpdate(view, this);
             IWebViewController controller = view;
             controller.GoBackRequested += (_, _) => Step(-1, WebNavigationEvent.Back);
             controller.GoForwardRequested += (_, _) => Step(1, WebNavigationEvent.Forward);
@@ -36,8 +33,8 @@ namespace Android.Webkit
             LoadSource();
         }
 
-        /// <summary>The phone's web view behind a MAUI WebView, once one has been attached.</summary>
-        public static WebView? Of(Microsoft.Maui.Controls.WebView view) => attached.TryGetValue(view, out var web) ? web : null;
+        /// <summary>The phone's web view behind a MAUI WebView: its handler's platform view.</summary>
+        public static WebView? Of(Microsoft.Maui.Controls.WebView view) => view.Handler?.PlatformView as WebView;
 
         /// <summary>Follows a link with this address in the shown page.</summary>
         public Task Follow(string url) => Load(url, WebNavigationEvent.NewPage);
