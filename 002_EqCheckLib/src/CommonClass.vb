@@ -7,8 +7,7 @@ Public Class CommonClass
         Dim data As Byte() = Encoding.UTF8.GetBytes(txt)
         Dim hasher As MD5CryptoServiceProvider = New MD5CryptoServiceProvider()
         ' Bytes 0A,FF become "0A-FF", returned as "0aff"; 32 hex digits in total.
-        Dim tmp As String = BitConverter.ToString(hasher.ComputeHash(data))
-        Return tmp.ToLower().Replace("-", "")
+        Return BitConverter.ToString(hasher.ComputeHash(data)).ToLower().Replace("-", "")
     End Function
 
 End Class

@@ -7,8 +7,6 @@ Public Class MessagingCenterAlert
 
     Public Shared Sub Init()
 
-        Dim utcNow = DateTime.UtcNow
-
     End Sub
 
     Public Property Title As String

@@ -112,13 +112,11 @@ Public Class EqListCenter
                 Using response As HttpResponseMessage = Await client.PostAsync(url, multipartContent)
                     If (response.IsSuccessStatusCode) Then
                         Dim strCode = Await response.Content.ReadAsStringAsync()
-                        Dim jsonstring As UploadCallback = JsonConvert.DeserializeObject(Of UploadCallback)(strCode)
-                        Return jsonstring
+                        Return JsonConvert.DeserializeObject(Of UploadCallback)(strCode)
 
                     Else
                         ' A non-success status yields a FAIL result rather than an exception.
-                        Dim up As New UploadCallback With {.result = "FAIL", .desc = "Callback failure."}
-                        Return up
+                        Return New UploadCallback With {.result = "FAIL", .desc = "Callback failure."}
                     End If
                 End Using
             End Using

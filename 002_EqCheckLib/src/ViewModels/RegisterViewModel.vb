@@ -28,11 +28,10 @@ Public Class RegisterViewModel
                   Where area.Postcode = Postcode
                   Select prov, city, area
 
-        Dim aa = res.FirstOrDefault()
-        If aa Is Nothing Then Return String.Empty
+        Dim found = res.FirstOrDefault()
+        If found Is Nothing Then Return String.Empty
 
-        Dim fname = $"{aa.prov.Node}, {aa.city.Node}, {aa.area.Node}"
-        Return fname
+        Return $"{found.prov.Node}, {found.city.Node}, {found.area.Node}"
     End Function
 
     ''' <summary>

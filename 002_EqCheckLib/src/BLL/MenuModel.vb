@@ -1,5 +1,5 @@
 Namespace BLL
-Public Class MuenModel
+Public Class MenuModel
 
     Public Property Name As String
     Public Property Url As String
