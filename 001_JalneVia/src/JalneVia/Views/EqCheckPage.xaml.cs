@@ -65,7 +65,7 @@ public partial class EqCheckPage : ContentPage
         }
     }
 
-    private async void OnItalicSwitchToggled(object sender, ToggledEventArgs args)
+    private async void OnCheckResultSwitchToggled(object sender, ToggledEventArgs args)
     {
         if (bFirst)
         {

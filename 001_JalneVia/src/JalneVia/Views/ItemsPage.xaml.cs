@@ -37,12 +37,12 @@ namespace JalneVia.Views
                 IconImageSource = "qr_code.png",
             };
 
-            item.Clicked += AddItem_Clicked;
+            item.Clicked += Scan_Clicked;
             ToolbarItems.Add(item);
         }
 
 
-        async void AddItem_Clicked(object sender, EventArgs e)
+        async void Scan_Clicked(object sender, EventArgs e)
         {
             await Navigation.PushAsync(new BarcodePage());
         }
@@ -54,7 +54,7 @@ namespace JalneVia.Views
                 if (args.SelectedItem is not EqData item)
                     return;
 
-                await Navigation.PushAsync(new ItemDetailPage(new EqDataDetailViewModel((EqData)item)));
+                await Navigation.PushAsync(new ItemDetailPage(new EqDataDetailViewModel(item)));
             }
             catch (Exception ex)
             {
@@ -87,7 +87,7 @@ namespace JalneVia.Views
             {
                 currentCell.BackgroundColor = Color.FromHex("#FFFFFF");
             }
-            ((ListView)sender).SelectedItem = null;
+            list.SelectedItem = null;
         }  //防止单元格点击后发生颜色变化
 
         protected override async void OnAppearing()
@@ -148,10 +148,8 @@ namespace JalneVia.Views
 
         async void Refresh_Tapped(object sender, EventArgs e)
         {
-            if (sender is Image)
+            if (sender is Image img)
             {
-                var img = sender as Image;
-
                 // 开始旋转动画
                 await img.RotateTo(360, 500);
                 img.Rotation = 0;

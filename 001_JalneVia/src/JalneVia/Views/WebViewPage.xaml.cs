@@ -73,16 +73,16 @@ public partial class WebViewPage : ContentPage
     /// </summary>
     public bool GoBackword()
     {
-        var v = webView1.CanGoBack;
-        if (v)
+        var canGoBack = webView1.CanGoBack;
+        if (canGoBack)
         {
             webView1.GoBack();
-            return v;
+            return canGoBack;
         }
         else
         {
             this.Navigation.PopAsync();
-            return v;
+            return canGoBack;
         }
         
     }
